@@ -288,7 +288,7 @@ Public Class Main200
         ' to set the name, but we also want to set its multiple
         ' sheet status to false in the configuration XML
         If (SavedName = eSaveNames.eWorksheetName) Then
-            Call bSetSpreadsheetName(sValue, False, True, False, eGetSheetType.eGetSpreadSheetName, "")
+            Call bSetSpreadsheetName(sValue, False, False, False, eGetSheetType.eGetSpreadSheetName, "")
             Exit Sub
         End If
 
