@@ -190,11 +190,15 @@ Public Class Main200
                 ReDim BinaryBuf(BufSize - 1)
                 Status = RegQueryValueEx(KeyHandle, ValueName, 0, Type_Renamed, BinaryBuf, BufSize)
             End If
+            ' A missing value leaves the default in place.
+            If Status <> 0 Then
+                Call RegCloseKey(KeyHandle)
+                Exit Function
+            End If
             Select Case Type_Renamed
                 Case REG_SZ, REG_EXPAND_SZ
                     ' Dropping one byte removes the string's terminating null.
-                    StringValue = Space(BufSize - 1)
-                    CopyMemory(StringValue, BinaryBuf(0), BufSize - 1)
+                    StringValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 1)
                     GetRegistryValue = StringValue
                 Case REG_BINARY
                     ' The buffer is trimmed to the number of bytes actually returned.
@@ -203,12 +207,11 @@ Public Class Main200
                     End If
                     GetRegistryValue = BinaryBuf
                 Case REG_DWORD
-                    CopyMemory(DWORDvalue, BinaryBuf(0), 4)
+                    DWORDvalue = BitConverter.ToInt32(BinaryBuf, 0)
                     GetRegistryValue = DWORDvalue
                 Case REG_MULTI_SZ
                     ' A multi-string ends in two nulls, so two bytes are dropped.
-                    StringValue = Space(BufSize - 2)
-                    CopyMemory(StringValue, BinaryBuf(0), BufSize - 2)
+                    StringValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 2)
                     GetRegistryValue = StringValue
                 Case Else
                     ' Illegal reg type for this class
