@@ -62,14 +62,14 @@ Module modMain
     End Structure
 
     Structure SYSTEMTIME
-        Dim wYear As Integer
-        Dim wMonth As Integer
-        Dim wDayOfWeek As Integer
-        Dim wDay As Integer
-        Dim wHour As Integer
-        Dim wMinute As Integer
-        Dim wSecond As Integer
-        Dim wMilliseconds As Integer
+        Dim wYear As Short
+        Dim wMonth As Short
+        Dim wDayOfWeek As Short
+        Dim wDay As Short
+        Dim wHour As Short
+        Dim wMinute As Short
+        Dim wSecond As Short
+        Dim wMilliseconds As Short
     End Structure
 
     Public Const MAX_PATH = 260
