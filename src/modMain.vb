@@ -226,7 +226,7 @@ ExitSub:
             AddAttribute(Node, gsValue, sName)
         End If
         If SetSheetType = eGetSheetType.eGetPipeSpecName Then
-            AddAttribute(Node, gsFittings, sName)
+            AddAttribute(Node, gsFittings, sFittings)
         End If
         ' Stored as the text "True"; AddAttribute replaces any attribute of that name already on a
         ' reused item.
