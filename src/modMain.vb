@@ -175,20 +175,20 @@ Module modMain
     ''' local file's element node. Returns False and changes nothing when there is no such node.
     ''' </summary>
     Function bClearSpreadsheets() As Boolean
-        Dim NodeList As System.Xml.XmlNode
-        NodeList = Nothing
+        Dim SpreadSheetNode As System.Xml.XmlNode
+        SpreadSheetNode = Nothing
         'Get the node matching the filter.
-        bClearSpreadsheets = bGetNode(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode, sSpreadSheetNodeName, NodeList)
+        bClearSpreadsheets = bGetNode(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode, sSpreadSheetNodeName, SpreadSheetNode)
         If bClearSpreadsheets = False Then GoTo ExitSub
         Dim Node As System.Xml.XmlNode
         Dim iIndex As Integer
         ' Walk backwards because RemoveChild shifts later children down, so a forward loop would
         ' skip the node after each one removed.
-        For iIndex = NodeList.ChildNodes.Count - 1 To 0 Step -1
-            Node = NodeList.ChildNodes(iIndex)
+        For iIndex = SpreadSheetNode.ChildNodes.Count - 1 To 0 Step -1
+            Node = SpreadSheetNode.ChildNodes(iIndex)
             ' Text and comment nodes are kept; only element children are removed.
             If Node.NodeType = Xml.XmlNodeType.Element Then
-                NodeList.RemoveChild(Node)
+                SpreadSheetNode.RemoveChild(Node)
             End If
         Next iIndex
         Node = Nothing
@@ -251,14 +251,14 @@ ExitSub:
     ''' NullReferenceException.
     ''' </summary>
     Private Function AddGeneralNode(ByRef FileToStoreIn As eFileToStoreIn, ByRef sNodeName As String) As Xml.XmlNode
-        Dim NewAttribute As System.Xml.XmlNode
+        Dim NewNode As System.Xml.XmlNode
         Dim Node As System.Xml.XmlNode
         Node = Nothing
         bGetNode(gDomNodes.Nodes(FileToStoreIn).ElementNode, gsSectionNodeText, Node)
         ' The empty namespace URI creates the element with no namespace.
-        NewAttribute = Node.OwnerDocument.CreateNode(Xml.XmlNodeType.Element, sNodeName, "")
-        Node.AppendChild(NewAttribute)
-        AddGeneralNode = NewAttribute
+        NewNode = Node.OwnerDocument.CreateNode(Xml.XmlNodeType.Element, sNodeName, "")
+        Node.AppendChild(NewNode)
+        AddGeneralNode = NewNode
         Exit Function
 
     End Function

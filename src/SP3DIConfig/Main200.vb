@@ -250,12 +250,12 @@ Public Class Main200
     '================================================================================================================
     Private Function GetAttributeAtEnumBackEnd(ByRef SavedName As eSaveNames, ByRef Node As XmlNode) As XmlAttribute
 
-        Dim eFileToStoreIn As eFileToStoreIn
+        Dim FileToStoreIn As eFileToStoreIn
         Dim eNode As XmlNode
         Dim sKey As String
-        eFileToStoreIn = gAttDetails(SavedName).FileToStoreIn
+        FileToStoreIn = gAttDetails(SavedName).FileToStoreIn
         sKey = gAttDetails(SavedName).sKey
-        eNode = gDomNodes.Nodes(eFileToStoreIn).ElementNode
+        eNode = gDomNodes.Nodes(FileToStoreIn).ElementNode
         If bGetNode(eNode, "item", Node, "key", sKey) Then
             GetAttributeAtEnumBackEnd = GetDomAttribute(Node, "value")
         End If
@@ -263,19 +263,19 @@ Public Class Main200
     End Function
 
     Private Function AddAttributeNode(ByRef SavedName As eSaveNames) As XmlNode
-        Dim eFileToStoreIn As eFileToStoreIn
-        Dim eNode As XmlNode
+        Dim FileToStoreIn As eFileToStoreIn
         Dim eSectionNode As XmlNode
+        Dim eItemNode As XmlNode
 
-        eNode = Nothing
-        eFileToStoreIn = gAttDetails(SavedName).FileToStoreIn
+        eSectionNode = Nothing
+        FileToStoreIn = gAttDetails(SavedName).FileToStoreIn
         ' The item is appended to the "section" element of the file chosen for this key, so that
         ' file must contain one.
-        Call bGetNode(gDomNodes.Nodes(eFileToStoreIn).ElementNode, "section", eNode, "", "")
+        Call bGetNode(gDomNodes.Nodes(FileToStoreIn).ElementNode, "section", eSectionNode, "", "")
 
-        eSectionNode = eNode.OwnerDocument.CreateNode(XmlNodeType.Element, "item", "")
-        eNode.AppendChild(eSectionNode)
-        AddAttributeNode = eSectionNode
+        eItemNode = eSectionNode.OwnerDocument.CreateNode(XmlNodeType.Element, "item", "")
+        eSectionNode.AppendChild(eItemNode)
+        AddAttributeNode = eItemNode
 
     End Function
 
@@ -341,15 +341,15 @@ Public Class Main200
 
     Private Sub GetSpreadsheetNameNTotCount(ByRef iIndx As Integer, ByRef sName As String, ByRef bMultipleSheets As Boolean, ByRef sPipeSpecName As String, ByRef iTotCount As Integer)
         Dim eNode As XmlNode
-        Dim sParent As XmlNode
+        Dim eSpreadSheetsNode As XmlNode
         Dim sMultipleSheets As String
         Dim iCount As Integer
         Dim bReturn As Boolean
 
         ' Get the section called SpreadSheets 
-        sParent = Nothing
+        eSpreadSheetsNode = Nothing
         ' The spreadsheet list is read from the local file.
-        bReturn = bGetNode(gDomNodes.Nodes(1).ElementNode, "SpreadSheets", sParent, "", "")
+        bReturn = bGetNode(gDomNodes.Nodes(1).ElementNode, "SpreadSheets", eSpreadSheetsNode, "", "")
 
         ' Exit if it doesn't exist
         If (bReturn = False) Then Exit Sub
@@ -358,7 +358,7 @@ Public Class Main200
         iCount = -1
         ' Only element children are counted, so comments and whitespace in the XML do not shift
         ' the zero-based index.
-        For Each eNode In sParent.ChildNodes
+        For Each eNode In eSpreadSheetsNode.ChildNodes
             If (eNode.NodeType = XmlNodeType.Element) Then
                 iCount = iCount + 1
                 If (iCount = iIndx) Then
@@ -512,7 +512,7 @@ Public Class Main200
 
             Dim bReturn As Boolean
             Dim eNode As XmlNode
-            Dim sTempAttribute As XmlAttribute
+            Dim oTempAttribute As XmlAttribute
             Dim sTemp As String
             Dim i As eAskScan
 
@@ -524,12 +524,12 @@ Public Class Main200
                 Return eAskScan.eYes
             End If
 
-            sTempAttribute = GetDomAttribute(eNode, "value")
-            If sTempAttribute Is Nothing Then
+            oTempAttribute = GetDomAttribute(eNode, "value")
+            If oTempAttribute Is Nothing Then
                 Return eAskScan.eYes
             End If
 
-            sTemp = sTempAttribute.InnerText
+            sTemp = oTempAttribute.InnerText
             ' The stored text is matched without regard to case. Any unknown or missing value
             ' reads back as eYes.
             For i = eAskScan.eYes To eAskScan.eNoScan
@@ -547,15 +547,15 @@ Public Class Main200
             Dim eNode As XmlNode
             Dim eItemNode As XmlNode
             Dim bReturn As Boolean
-            Dim sTempAttribute As XmlAttribute
+            Dim oTempAttribute As XmlAttribute
 
             eNode = gDomNodes.Nodes(1).ElementNode
             eItemNode = Nothing
             bReturn = bGetNode(eNode, "item", eItemNode, "key", "eAskScan")
             ' Only an existing eAskScan item is updated. When there is none, nothing is written.
             If bReturn Then
-                sTempAttribute = GetDomAttribute(eItemNode, "value")
-                sTempAttribute.InnerText = gsAskScanNames(value)
+                oTempAttribute = GetDomAttribute(eItemNode, "value")
+                oTempAttribute.InnerText = gsAskScanNames(value)
             End If
 
         End Set
@@ -591,7 +591,7 @@ Public Class Main200
         ' Return the enumeration string
         Dim eNode As XmlNode
         Dim mapNode As XmlNode
-        Dim sTempAttribute As XmlAttribute
+        Dim oTempAttribute As XmlAttribute
 
         ' Set return value
         bConvertEnum = False
@@ -604,11 +604,11 @@ Public Class Main200
         ' sICValue is set only when True is returned. Otherwise the caller's value is left
         ' unchanged.
         If bGetNode(mapNode, "item", eNode, "key", sSPValue) Then
-            sTempAttribute = GetDomAttribute(eNode, "value")
-            If (sTempAttribute Is Nothing) Then Exit Function
+            oTempAttribute = GetDomAttribute(eNode, "value")
+            If (oTempAttribute Is Nothing) Then Exit Function
 
             ' Set return values
-            sICValue = sTempAttribute.InnerText
+            sICValue = oTempAttribute.InnerText
             bConvertEnum = True
         End If
 
@@ -616,7 +616,7 @@ Public Class Main200
 
     Public Function bConvertAttributeName(ByRef sSPAttribute As String, ByRef sICAttribute As String) As Boolean
         Dim eNode As XmlNode
-        Dim sTempAttribute As XmlAttribute
+        Dim oTempAttribute As XmlAttribute
         bConvertAttributeName = False
         ' Return the Intergraph administration tool column mapping
         If gDomNodes.ColumnMappingNode Is Nothing Then Exit Function
@@ -624,9 +624,9 @@ Public Class Main200
         eNode = Nothing
         ' sICAttribute is left unchanged when no mapping item or value attribute exists.
         If (bGetNode(gDomNodes.ColumnMappingNode, "item", eNode, "key", sSPAttribute)) Then
-            sTempAttribute = GetDomAttribute(eNode, "value")
-            If sTempAttribute Is Nothing Then Exit Function
-            sICAttribute = sTempAttribute.InnerText
+            oTempAttribute = GetDomAttribute(eNode, "value")
+            If oTempAttribute Is Nothing Then Exit Function
+            sICAttribute = oTempAttribute.InnerText
             bConvertAttributeName = True
         End If
 
@@ -649,7 +649,7 @@ Public Class Main200
 
     Public Function bGetDefaultAttributeType(ByRef sAttributeName As String, ByRef sDefaultAttributeType As String) As Boolean
         Dim eNode As XmlNode
-        Dim sTempAttribute As XmlAttribute
+        Dim oTempAttribute As XmlAttribute
 
         bGetDefaultAttributeType = False
 
@@ -658,17 +658,17 @@ Public Class Main200
 
         eNode = Nothing
         If (bGetNode(gDomNodes.DefaultAttributeTypesNode, "item", eNode, "key", sAttributeName)) Then
-            sTempAttribute = GetDomAttribute(eNode, "value")
-            If sTempAttribute Is Nothing Then Exit Function
+            oTempAttribute = GetDomAttribute(eNode, "value")
+            If oTempAttribute Is Nothing Then Exit Function
             bGetDefaultAttributeType = True
-            sDefaultAttributeType = sTempAttribute.InnerText
+            sDefaultAttributeType = oTempAttribute.InnerText
         End If
 
     End Function
 
     Public Function sGetDefaultAreaAttribute(ByRef sAttributeName As String, ByRef sAttributeTypeValue As String, ByRef sUnitAttribute As String, ByRef sValue As String) As Boolean
         Dim eNode As XmlNode
-        Dim sTempAttribute As XmlAttribute
+        Dim oTempAttribute As XmlAttribute
 
         ' Initialize output
         sAttributeTypeValue = ""
@@ -686,17 +686,17 @@ Public Class Main200
         If (Not (bGetNode(gDomNodes.DefaultAreaAttributesNode, sAttributeName, eNode, "", ""))) Then Exit Function
 
         ' Units Attribute
-        sTempAttribute = GetDomAttribute(eNode, "Units")
-        If (Not sTempAttribute Is Nothing) Then
-            sUnitAttribute = sTempAttribute.InnerText
-            sTempAttribute = Nothing
+        oTempAttribute = GetDomAttribute(eNode, "Units")
+        If (Not oTempAttribute Is Nothing) Then
+            sUnitAttribute = oTempAttribute.InnerText
+            oTempAttribute = Nothing
         End If
 
         ' Attribute Type
-        sTempAttribute = GetDomAttribute(eNode, "AttributeType")
-        If (Not sTempAttribute Is Nothing) Then
-            sAttributeTypeValue = sTempAttribute.InnerText
-            sTempAttribute = Nothing
+        oTempAttribute = GetDomAttribute(eNode, "AttributeType")
+        If (Not oTempAttribute Is Nothing) Then
+            sAttributeTypeValue = oTempAttribute.InnerText
+            oTempAttribute = Nothing
         End If
 
         ' Value
