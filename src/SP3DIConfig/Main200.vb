@@ -62,7 +62,7 @@ Public Class Main200
 #End Region
 
 #Region "Class Initialization"
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Initialize()
 
         ' This code initializes the list of values to save
         ' and stores values in a tAttDetail array
@@ -141,7 +141,7 @@ Public Class Main200
     Public Sub New()
         ' Construction loads both files. XmlDocument.Load throws if either file is missing or is
         ' not well-formed XML.
-        Class_Initialize_Renamed()
+        Initialize()
 
     End Sub
 
@@ -170,7 +170,7 @@ Public Class Main200
     Private Function GetRegistryValue(ByVal hKey As Integer, ByVal KeyName As String, ByVal ValueName As String, Optional ByRef DefaultValue As Object = Nothing) As Object
         Dim KeyHandle As Integer
         Dim Status As Integer
-        Dim Type_Renamed As Integer
+        Dim RegType As Integer
         Dim DWORDvalue As Integer
         Dim StringValue As String
         Dim BinaryBuf() As Byte
@@ -184,18 +184,18 @@ Public Class Main200
             BufSize = 1024
             ReDim BinaryBuf(BufSize - 1)
             ' now grab the value
-            Status = RegQueryValueEx(KeyHandle, ValueName, 0, Type_Renamed, BinaryBuf, BufSize) ' BufSize returns the total size
+            Status = RegQueryValueEx(KeyHandle, ValueName, 0, RegType, BinaryBuf, BufSize) ' BufSize returns the total size
             If Status = ERROR_MORE_DATA Then
                 ' allocate a bigger buffer
                 ReDim BinaryBuf(BufSize - 1)
-                Status = RegQueryValueEx(KeyHandle, ValueName, 0, Type_Renamed, BinaryBuf, BufSize)
+                Status = RegQueryValueEx(KeyHandle, ValueName, 0, RegType, BinaryBuf, BufSize)
             End If
             ' A missing value leaves the default in place.
             If Status <> 0 Then
                 Call RegCloseKey(KeyHandle)
                 Exit Function
             End If
-            Select Case Type_Renamed
+            Select Case RegType
                 Case REG_SZ, REG_EXPAND_SZ
                     ' Dropping one byte removes the string's terminating null.
                     StringValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 1)
