@@ -125,8 +125,8 @@ Public Class Main200
 
         ReDim gDomNodes.Nodes(1)
 
-        gDomNodes.Nodes(0).XMLDoc = Nothing
-        gDomNodes.Nodes(1).XMLDoc = Nothing
+        gDomNodes.Nodes(eFileToStoreIn.eGlobalFile).XMLDoc = Nothing
+        gDomNodes.Nodes(eFileToStoreIn.eLocalFile).XMLDoc = Nothing
 
         ' This must run before Load, which opens the files through the paths set here.
         SetIniFileNames(sPath)
@@ -349,7 +349,7 @@ Public Class Main200
         ' Get the section called SpreadSheets 
         eSpreadSheetsNode = Nothing
         ' The spreadsheet list is read from the local file.
-        bReturn = bGetNode(gDomNodes.Nodes(1).ElementNode, "SpreadSheets", eSpreadSheetsNode, "", "")
+        bReturn = bGetNode(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode, "SpreadSheets", eSpreadSheetsNode, "", "")
 
         ' Exit if it doesn't exist
         If (bReturn = False) Then Exit Sub
@@ -440,7 +440,7 @@ Public Class Main200
         For i = 1 To 5
             ' Choose is 1-based, and its order must match the Case numbers below.
             sItem = Choose(i, "EnumMappings", "ColumnMapping", "IgnoreColumns", "DefaultAreaAttributes", "DefaultAttributeTypes")
-            If (bGetNode(gDomNodes.Nodes(0).ElementNode, sItem, eSectionNode, "", "")) Then
+            If (bGetNode(gDomNodes.Nodes(eFileToStoreIn.eGlobalFile).ElementNode, sItem, eSectionNode, "", "")) Then
                 Select Case i
                     Case 1 : gDomNodes.EnumMappingNode = eSectionNode
                     Case 2 : gDomNodes.ColumnMappingNode = eSectionNode
@@ -477,7 +477,7 @@ Public Class Main200
             eSectionNode = Nothing
             For i = 1 To 5
                 sItem = Choose(i, "EnumMappings", "ColumnMapping", "IgnoreColumns", "DefaultAreaAttributes", "DefaultAttributeTypes")
-                If (bGetNode(gDomNodes.Nodes(0).ElementNode, sItem, eSectionNode, "", "")) Then
+                If (bGetNode(gDomNodes.Nodes(eFileToStoreIn.eGlobalFile).ElementNode, sItem, eSectionNode, "", "")) Then
                     Select Case i
                         Case 1 : gDomNodes.EnumMappingNode = eSectionNode
                         Case 2 : gDomNodes.ColumnMappingNode = eSectionNode
@@ -519,7 +519,7 @@ Public Class Main200
             eNode = Nothing
             ' AskScan is kept in the local file under its own key and is not part of the
             ' gAttDetails table.
-            bReturn = bGetNode(gDomNodes.Nodes(1).ElementNode, "item", eNode, "key", "eAskScan")
+            bReturn = bGetNode(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode, "item", eNode, "key", "eAskScan")
             If bReturn = False Then
                 Return eAskScan.eYes
             End If
@@ -549,7 +549,7 @@ Public Class Main200
             Dim bReturn As Boolean
             Dim oTempAttribute As XmlAttribute
 
-            eNode = gDomNodes.Nodes(1).ElementNode
+            eNode = gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode
             eItemNode = Nothing
             bReturn = bGetNode(eNode, "item", eItemNode, "key", "eAskScan")
             ' Only an existing eAskScan item is updated. When there is none, nothing is written.
@@ -713,10 +713,10 @@ Public Class Main200
         If (Right(sFilePath, 1) <> "\") Then sFilePath = sFilePath & "\"
 
         ' Saves the global file name
-        gDomNodes.Nodes(0).sIniFilePath = sFilePath & "SP3DIConfig.xml"
+        gDomNodes.Nodes(eFileToStoreIn.eGlobalFile).sIniFilePath = sFilePath & "SP3DIConfig.xml"
 
         ' Saves the local file name
-        gDomNodes.Nodes(1).sIniFilePath = sFilePath & "SP3DILocCnf.xml"
+        gDomNodes.Nodes(eFileToStoreIn.eLocalFile).sIniFilePath = sFilePath & "SP3DILocCnf.xml"
 
 
     End Function
