@@ -206,19 +206,16 @@ ExitSub:
                 Optional ByRef bMultipleSheets As Boolean = False, Optional ByRef bSave As Boolean = False, Optional ByRef SetSheetType As eGetSheetType = eGetSheetType.eGetSpreadSheetName, Optional ByRef sFittings As String = "") As Boolean
         Dim SpreadSheetNode As System.Xml.XmlNode
         Dim Node As System.Xml.XmlNode
-        Dim sPath As String
 
         SpreadSheetNode = Nothing
         Node = Nothing
         'Get spreadsheet node
         If bAppend = False Then bClearSpreadsheets()
-        bSetSpreadsheetName = False
         bSetSpreadsheetName = bGetNode(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).ElementNode, sSpreadSheetNodeName, SpreadSheetNode)
         If bSetSpreadsheetName = False Then
             ' Created under the first section node when no SpreadSheets node exists yet.
             SpreadSheetNode = AddGeneralNode(eFileToStoreIn.eLocalFile, sSpreadSheetNodeName)
         End If
-        bSetSpreadsheetName = False
         'check if already exists
         bSetSpreadsheetName = bGetNode(SpreadSheetNode, gsItem, Node, gsValue, sName)
         If bSetSpreadsheetName = False Then
@@ -238,8 +235,7 @@ ExitSub:
 
         If bSave = True Then
             'Save xml file to disk.
-            sPath = gDomNodes.Nodes(eFileToStoreIn.eLocalFile).sIniFilePath
-            gDomNodes.Nodes(eFileToStoreIn.eLocalFile).XMLDoc.Save(sPath)
+            gDomNodes.Nodes(eFileToStoreIn.eLocalFile).XMLDoc.Save(gDomNodes.Nodes(eFileToStoreIn.eLocalFile).sIniFilePath)
         End If
         bSetSpreadsheetName = True
 

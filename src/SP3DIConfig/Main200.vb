@@ -125,9 +125,6 @@ Public Class Main200
 
         ReDim gDomNodes.Nodes(1)
 
-        gDomNodes.Nodes(eFileToStoreIn.eGlobalFile).XMLDoc = Nothing
-        gDomNodes.Nodes(eFileToStoreIn.eLocalFile).XMLDoc = Nothing
-
         ' This must run before Load, which opens the files through the paths set here.
         SetIniFileNames(sPath)
 
@@ -171,11 +168,9 @@ Public Class Main200
         Dim KeyHandle As Integer
         Dim Status As Integer
         Dim RegType As Integer
-        Dim DWORDvalue As Integer
-        Dim StringValue As String
         Dim BinaryBuf() As Byte
         Dim BufSize As Integer
-        GetRegistryValue = IIf(IsNothing(DefaultValue), Nothing, DefaultValue)
+        GetRegistryValue = DefaultValue
         ' open the key and get the number of values
         If RegOpenKeyEx(hKey, KeyName, 0, KEY_READ, KeyHandle) Then
             Exit Function
@@ -198,8 +193,7 @@ Public Class Main200
             Select Case RegType
                 Case REG_SZ, REG_EXPAND_SZ
                     ' Dropping one byte removes the string's terminating null.
-                    StringValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 1)
-                    GetRegistryValue = StringValue
+                    GetRegistryValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 1)
                 Case REG_BINARY
                     ' The buffer is trimmed to the number of bytes actually returned.
                     If BufSize <> UBound(BinaryBuf) + 1 Then
@@ -207,12 +201,10 @@ Public Class Main200
                     End If
                     GetRegistryValue = BinaryBuf
                 Case REG_DWORD
-                    DWORDvalue = BitConverter.ToInt32(BinaryBuf, 0)
-                    GetRegistryValue = DWORDvalue
+                    GetRegistryValue = BitConverter.ToInt32(BinaryBuf, 0)
                 Case REG_MULTI_SZ
                     ' A multi-string ends in two nulls, so two bytes are dropped.
-                    StringValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 2)
-                    GetRegistryValue = StringValue
+                    GetRegistryValue = System.Text.Encoding.Default.GetString(BinaryBuf, 0, BufSize - 2)
                 Case Else
                     ' Illegal reg type for this class
                     Call RegCloseKey(KeyHandle)
@@ -225,7 +217,6 @@ Public Class Main200
 
     Private Function GetFileFromProgID(ByVal ProgID As String) As String
         Dim CLSID As String
-        Dim sKey As String
         ' open the progid --> clsid key
         CLSID = GetRegistryValue(&H80000000, ProgID & "\CLSID", "")
         ' Without a CLSID there is no server to look up, so an empty path is returned.
@@ -366,7 +357,7 @@ Public Class Main200
                     sMultipleSheets = sGetAttributeValue(eNode, "multipleSheets")
                     ' Only "True", in any case, sets the flag. Any other text, or a missing
                     ' attribute, gives False.
-                    bMultipleSheets = IIf(StrComp("True", sMultipleSheets, vbTextCompare) = 0, True, False)
+                    bMultipleSheets = (StrComp("True", sMultipleSheets, vbTextCompare) = 0)
                     sPipeSpecName = sGetAttributeValue(eNode, "fittings")
                     ' On a match the total count is left unset. It is only filled in when the
                     ' index is not found.
@@ -421,7 +412,6 @@ Public Class Main200
         Dim msg As String
 
         For i = 0 To 1
-            gDomNodes.Nodes(i).XMLDoc = Nothing
             gDomNodes.Nodes(i).XMLDoc = New XmlDocument
             gDomNodes.Nodes(i).XMLDoc.Load(gDomNodes.Nodes(i).sIniFilePath)
             If (gDomNodes.Nodes(i).XMLDoc.OuterXml = "") Then
@@ -429,7 +419,6 @@ Public Class Main200
                     vbCr & "could not be loaded, please check its format"
                 Exit Sub
             End If
-            gDomNodes.Nodes(i).ElementNode = Nothing
             ' Each file's root element must be named "sections". Every key lookup for that file
             ' starts from this node.
             gDomNodes.Nodes(i).ElementNode = gDomNodes.Nodes(i).XMLDoc.SelectSingleNode("sections")
@@ -462,7 +451,6 @@ Public Class Main200
 
         ' The enum value doubles as the index into gDomNodes.Nodes.
         i = fileToSave
-        gDomNodes.Nodes(i).XMLDoc = Nothing
         gDomNodes.Nodes(i).XMLDoc = New XmlDocument
         gDomNodes.Nodes(i).XMLDoc.Load(gDomNodes.Nodes(i).sIniFilePath)
         If (gDomNodes.Nodes(i).XMLDoc.OuterXml = "") Then
@@ -470,7 +458,6 @@ Public Class Main200
                 vbCr & "could not be loaded, please check its format"
             Exit Sub
         End If
-        gDomNodes.Nodes(i).ElementNode = Nothing
         gDomNodes.Nodes(i).ElementNode = gDomNodes.Nodes(i).XMLDoc.SelectSingleNode("sections")
         If (fileToSave = eFileToStoreIn.eGlobalFile) Then
             ' Get the column mapping data from the global file
