@@ -40,10 +40,10 @@ Module modShared
         oAttribute = Nothing
     End Sub
     Public Function FileExists(ByRef filename As String) As Boolean
-        Dim iSlashPos As Integer
+        Dim iLength As Integer
 
-        iSlashPos = Len(filename)
-        If iSlashPos > 0 Then
+        iLength = Len(filename)
+        If iLength > 0 Then
             ' A path ending in \ names a folder, and Dir would return the first file inside it and
             ' report True.
             If Right(filename, 1) = "\" Then
